@@ -1,0 +1,36 @@
+Option Explicit On
+Option Strict On
+Imports System.Net.Sockets
+Imports System.Text
+Imports System.IO
+
+Public Class Online
+    Private Port As Integer
+    Private IP As String
+    Private tcp As TcpClient
+    Private ns As NetworkStream
+    Private enc As Encoding = Encoding.UTF8
+
+
+    Sub New(ByVal File As String, ByVal player As Integer)
+        Using sr As New StreamReader(File)
+            'ファイル内容
+            IP = sr.ReadLine
+            Dim string1 As String = sr.ReadLine
+            Port = CInt(string1.Split("/"c)(player - 1))
+        End Using
+        tcp = New TcpClient(IP, Port)
+        ns = tcp.GetStream
+    End Sub
+
+    Public Sub Close()
+        tcp.Close()
+        ns.Close()
+    End Sub
+
+    Public Sub SendMessage(ByVal msg As String)
+        Dim sendBytes As Byte() = enc.GetBytes(msg + vbLf)
+        ns.Write(sendBytes, 0, sendBytes.Length)
+    End Sub
+
+End Class
