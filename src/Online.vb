@@ -33,4 +33,16 @@ Public Class Online
         ns.Write(sendBytes, 0, sendBytes.Length)
     End Sub
 
+    Public Function GetMessage() As String
+        Using line As New MemoryStream
+            Dim b As Integer = ns.ReadByte
+            While b <> 10
+                If b = -1 Then Return Nothing
+                line.WriteByte(CByte(b))
+                b = ns.ReadByte
+            End While
+            Return enc.GetString(line.ToArray)
+        End Using
+    End Function
+
 End Class
