@@ -57,7 +57,7 @@ Public Class OthelloTests
 
     <Fact>
     Public Sub PutStopsAtTheBoardEdges()
-        SetBoard(1, 2, White, 1, 3, White, 1, 4, White, 1, 5, White, 1, 6, White, 1, 7, White, 1, 8, White, 8, 7, Black, 7, 8, Black)
+        SetBoard(1, 2, White, 1, 3, White, 1, 4, White, 1, 5, White, 1, 6, White, 1, 7, White, 1, 8, White)
         Assert.False(Put(1, 1, True, Black))
         Assert.Equal(0, Board(1, 1))
 
