@@ -31,6 +31,7 @@ Game:
         End If
 
         'フォントハンドル作成
+        DX.InitFontToHandle()
         BigFont1 = DX.CreateFontToHandle("遊ゴシック", 30, 5, DX.DX_FONTTYPE_ANTIALIASING_8X8)
         DefaultFont1 = DX.CreateFontToHandle("遊ゴシック", 20, 5, DX.DX_FONTTYPE_ANTIALIASING_8X8)
         MiniFont1 = DX.CreateFontToHandle("遊ゴシック", 15, 5, DX.DX_FONTTYPE_ANTIALIASING_8X8)
@@ -190,7 +191,7 @@ Game:
             End If
 
             '配置
-            If DX.GetMouseInput <> 0 Then
+            If DX.GetMouseInput <> 0 And px <> 0 Then
                 If Put(py, px, False, Turn) Then
                     Put(py, px, True, Turn)
                     Online.SendMessage(py & "/" & px)
@@ -203,6 +204,8 @@ Game:
 
             '座標
             posx -= width
+            px = 0
+            py = 0
             For y = 1 To 8
                 For x = 1 To 8
                     If posx > x * 60 - 60 And posx < x * 60 And posy > y * 60 - 60 And posy < y * 60 Then

@@ -83,6 +83,14 @@ Public Class DX
         Return Fonts.Count - 1
     End Function
 
+    Public Shared Function InitFontToHandle() As Integer
+        For Each font As Font In Fonts
+            font.Dispose()
+        Next
+        Fonts.Clear()
+        Return 0
+    End Function
+
     Public Shared Function ClearDrawScreen() As Integer
         Canvas.Clear(Color.Black)
         Return 0
