@@ -230,14 +230,14 @@ Game:
             Next
         Next
         '配置
-        Dim number1, number2 As Integer
-        number1 = 0
-        number2 = 0
+        Dim whiteCount, blackCount As Integer
+        whiteCount = 0
+        blackCount = 0
         For y = 1 To 8
             For x = 1 To 8
                 Select Case TempBoard(y, x)
                     Case Black
-                        number2 = number2 + 1
+                        blackCount = blackCount + 1
                         Dim bo As Boolean = False
                         For sy = 8 To 1 Step -1
                             For sx = 8 To 1 Step -1
@@ -250,7 +250,7 @@ Game:
                             If bo Then Exit For
                         Next
                     Case White
-                        number1 = number1 + 1
+                        whiteCount = whiteCount + 1
                         Dim bo As Boolean = False
                         For sy = 1 To 8
                             For sx = 1 To 8
@@ -270,16 +270,16 @@ Game:
         Next
         'テキスト
         Dim strkekka As String
-        If number1 = number2 Then
+        If whiteCount = blackCount Then
             strkekka = "　引き分けです。"
         ElseIf Turn = White Then
-            If number1 > number2 Then
+            If whiteCount > blackCount Then
                 strkekka = "あなたの勝ちです。"
             Else
                 strkekka = "あなたの負けです。"
             End If
         Else
-            If number2 > number1 Then
+            If blackCount > whiteCount Then
                 strkekka = "あなたの勝ちです。"
             Else
                 strkekka = "あなたの負けです。"
