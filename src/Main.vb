@@ -80,17 +80,17 @@ Game:
         '接続
         Online = New Online(AppPath() & "\Online.txt", sitei)
         'ゲーム内容取得
-        Dim string1 As String
+        Dim boardMessage As String
         While (True)
             IfEnd()
-            string1 = Online.GetMessage
+            boardMessage = Online.GetMessage
             DX.ClearDrawScreen()
-            DX.DrawStringToHandle(0, 0, "プレイヤーを待機しています。" & vbCrLf & "取得した情報:" & string1, DX.GetColor(255, 255, 255), BigFont1)
-            If Left(string1, 1) = "X" Then
+            DX.DrawStringToHandle(0, 0, "プレイヤーを待機しています。" & vbCrLf & "取得した情報:" & boardMessage, DX.GetColor(255, 255, 255), BigFont1)
+            If Left(boardMessage, 1) = "X" Then
                 DX.WaitTimer(17)
                 Continue While
             End If
-            Dim splits As String() = string1.Split(",")
+            Dim splits As String() = boardMessage.Split(",")
             For i = 1 To 8
                 For i2 = 1 To 8
                     Board(i, i2) = splits(i * 8 - 9 + i2)
@@ -102,17 +102,17 @@ Game:
         Online.SendMessage("FINISH")
 
         '順番取得
-        Dim string2 As String
+        Dim turnMessage As String
         While (True)
             IfEnd()
-            string2 = Online.GetMessage
+            turnMessage = Online.GetMessage
             DX.ClearDrawScreen()
-            DX.DrawStringToHandle(0, 0, "順番を取得しています。" & vbCrLf & "取得した情報:" & string2, DX.GetColor(255, 255, 255), BigFont1)
-            If Left(string2, 1) = "X" Then
+            DX.DrawStringToHandle(0, 0, "順番を取得しています。" & vbCrLf & "取得した情報:" & turnMessage, DX.GetColor(255, 255, 255), BigFont1)
+            If Left(turnMessage, 1) = "X" Then
                 DX.WaitTimer(17)
                 Continue While
             End If
-            TurnBo = string2.Split("/")(1)
+            TurnBo = turnMessage.Split("/")(1)
             If TurnBo Then
                 Turn = White
             Else
@@ -311,14 +311,14 @@ Game:
         Dim bo As Boolean = True
         Task.Run(Sub()
                      While True
-                         Dim string1 As String = Online.GetMessage
-                         If string1 = "SKIP" Then
+                         Dim message As String = Online.GetMessage
+                         If message = "SKIP" Then
                              SKIP = SKIP + 1
                              Debug.Print("SKIP:" & SKIP)
                              Exit While
                          End If
                          Dim my, mx As Integer
-                         If TryParseMove(string1, my, mx) AndAlso Put(my, mx, False, -Turn) Then
+                         If TryParseMove(message, my, mx) AndAlso Put(my, mx, False, -Turn) Then
                              Put(my, mx, True, -Turn)
                              SKIP = 0
                              Exit While

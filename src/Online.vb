@@ -16,8 +16,8 @@ Public Class Online
         Using sr As New StreamReader(File)
             'ファイル内容
             IP = sr.ReadLine
-            Dim string1 As String = sr.ReadLine
-            Port = CInt(string1.Split("/"c)(player - 1))
+            Dim ports As String = sr.ReadLine
+            Port = CInt(ports.Split("/"c)(player - 1))
         End Using
         tcp = New TcpClient(IP, Port)
         ns = tcp.GetStream
