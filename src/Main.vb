@@ -326,14 +326,14 @@ Game:
                      End While
                      bo = False
                  End Sub)
-        Dim i0 As Integer
+        Dim dotCount As Integer
 
         While bo
-            i0 = i0 + 1
-            Dim string1 As String = ""
-            If i0 = 4 Then i0 = 0
-            For i = 1 To i0
-                string1 = string1 & "."
+            dotCount = dotCount + 1
+            Dim dots As String = ""
+            If dotCount = 4 Then dotCount = 0
+            For i = 1 To dotCount
+                dots = dots & "."
             Next
 
             IfEnd()
@@ -341,7 +341,7 @@ Game:
             Draw()
             DX.DrawBox(160, 210, 490, 250, DX.GetColor(0, 0, 0), 1)
             DX.DrawBox(160, 210, 490, 250, DX.GetColor(255, 255, 255), 0)
-            DX.DrawStringToHandle(170, 220, "相手プレイヤーを待っています" & string1, DX.GetColor(255, 255, 255), DefaultFont1)
+            DX.DrawStringToHandle(170, 220, "相手プレイヤーを待っています" & dots, DX.GetColor(255, 255, 255), DefaultFont1)
             DX.WaitTimer(300)
         End While
     End Sub
