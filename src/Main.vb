@@ -372,7 +372,7 @@ Game:
     End Sub
 
     'シミュレート自動調整
-    Private Function Put(ByVal y As Integer, ByVal x As Integer, ByVal sit As Boolean, turn As Integer) As Boolean
+    Private Function Put(ByVal y As Integer, ByVal x As Integer, ByVal place As Boolean, turn As Integer) As Boolean
         Dim kaku_dir_x, kaku_dir_y As Integer
         If Board(y, x) <> Empty Then
             Return False
@@ -421,7 +421,7 @@ Game:
                         End If
 
                         If Board(y + kaku_dir_y * i2, x + kaku_dir_x * i2) = turn Then
-                            If sit Then
+                            If place Then
                                 For i3 = 0 To i2
                                     Board(y + kaku_dir_y * i3, x + kaku_dir_x * i3) = turn
                                 Next

@@ -15,8 +15,8 @@ Public Class OthelloTests
         Return CBool(MainModule.GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, args))
     End Function
 
-    Private Shared Function Put(ByVal y As Integer, ByVal x As Integer, ByVal sit As Boolean, ByVal turn As Integer) As Boolean
-        Return Invoke("Put", New Object() {y, x, sit, turn})
+    Private Shared Function Put(ByVal y As Integer, ByVal x As Integer, ByVal place As Boolean, ByVal turn As Integer) As Boolean
+        Return Invoke("Put", New Object() {y, x, place, turn})
     End Function
 
     ' Clears the board, then sets each (y, x, colour) triple.
