@@ -221,8 +221,7 @@ Game:
 
         '終了
         '結果
-        Dim TempBoard(8, 8) As Integer
-        TempBoard = Board.Clone
+        Dim TempBoard As Integer(,) = Board.Clone
         '初期化
         For y = 1 To 8
             For x = 1 To 8
@@ -347,8 +346,6 @@ Game:
     End Sub
 
     Private Sub Draw()
-        Dim color As Integer
-
         DX.ClearDrawScreen()
 
         For y = 1 To 8
@@ -360,8 +357,7 @@ Game:
                     DX.DrawLine(x * 60 - 60 + width, y * 60 - 60, x * 60 + width, y * 60 - 60, DX.GetColor(255, 255, 255), 5)
                     DX.DrawLine(x * 60 - 60 + width, y * 60, x * 60 + width, y * 60, DX.GetColor(255, 255, 255), 5)
                 End If
-                color = Board(y, x)
-                Select Case color
+                Select Case Board(y, x)
                     Case White
                         DX.DrawCircle(x * 60 - 30 + width, y * 60 - 30, 25, DX.GetColor(255, 255, 255), 1)
                     Case Black
