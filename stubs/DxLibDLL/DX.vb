@@ -48,7 +48,7 @@ Public Class DX
         If Window IsNot Nothing Then Return 0
         Try
             Window = New ScreenForm With {.Text = Title, .FormBorderStyle = FormBorderStyle.FixedSingle, .MaximizeBox = False,
-                .ClientSize = New Size(CInt(640 * Rate), CInt(480 * Rate))}
+                .ClientSize = New Size(CInt(Surface.Width * Rate), CInt(Surface.Height * Rate))}
             If Not Windowed Then
                 Window.FormBorderStyle = FormBorderStyle.None
                 Window.WindowState = FormWindowState.Maximized
@@ -107,7 +107,7 @@ Public Class DX
     Public Shared Function DrawStringToHandle(ByVal x As Integer, ByVal y As Integer, ByVal text As String, ByVal color As Integer, ByVal fontHandle As Integer) As Integer
         Dim font As Font = Fonts(fontHandle)
         Using brush As New SolidBrush(ToColor(color))
-            For Each line As String In text.Replace(vbCrLf, vbLf).Split(ChrW(10))
+            For Each line As String In text.Replace(vbCrLf, vbLf).Split(ControlChars.Lf)
                 Canvas.DrawString(line, font, brush, x, y, StringFormat.GenericTypographic)
                 y += CInt(font.Size)
             Next
